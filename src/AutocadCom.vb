@@ -341,7 +341,7 @@ Public Class AutocadCom
 
 
         If etype = "3dmesh" Then 'mesh
-            If nparams <> 13 Then GoTo 100
+            If nparams <> 18 Then GoTo 100
             ReDim center3d(11)
             nV = Val(tokens(5))
             k = 5

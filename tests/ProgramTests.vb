@@ -120,6 +120,17 @@ Public Class ProgramTests
     End Sub
 
     <Fact>
+    Public Sub MeshIsDrawnFromFourCornersInPerimeterOrder()
+        Run("AddEntity,3dmesh,255,0,0,0,0,0,0,1,0,0,1,1,0,0,1,0")
+        Dim mesh As Object = Assert.Single(Drawing())
+        Assert.Equal("AcDbPolygonMesh", mesh.ObjectName)
+        Assert.Equal({0.0, 0, 0, 1, 0, 0, 0, 1, 0, 1, 1, 0}, mesh.Coordinates)
+        Assert.Equal({255, 0, 0}, {mesh.TrueColor.Red, mesh.TrueColor.Green, mesh.TrueColor.Blue})
+        Run("AddEntity,3dmesh,255,0,0,0,0,0,0,1,0,0,1,1,0,0,1")
+        Assert.Empty(Drawing())
+    End Sub
+
+    <Fact>
     Public Sub UnknownCommandIsReportedAndTheRunGoesOn()
         Assert.Equal("0" & Environment.NewLine, Run("bogus,1", "getLayerNames"))
         Assert.Equal("unknown command: bogus" & Environment.NewLine, errors.ToString())
