@@ -17,13 +17,18 @@ Public Class ProgramTests
         Return output.ToString()
     End Function
 
+    ''' <summary>The lines of text, separated by "|", each ended by a new line.</summary>
+    Private Shared Function Lines(ByVal text As String) As String
+        Return text.Replace("|", Environment.NewLine)
+    End Function
+
     ''' <summary>The export of records whose fields are separated by "|", with its trailer.</summary>
     Private Shared Function Exported(ParamArray records() As String) As String
         Dim text As String = ""
         For Each record As String In records
             text &= " |" & record & "|"
         Next
-        Return (text & "  |Autocad Eof|").Replace("|", Environment.NewLine)
+        Return Lines(text & "  |Autocad Eof|")
     End Function
 
     Private Shared Function Drawing() As Object
@@ -37,21 +42,21 @@ Public Class ProgramTests
 
     <Fact>
     Public Sub NewDocumentStartsAnEmptyDrawing()
-        Assert.Equal("0" & Environment.NewLine & Exported(),
+        Assert.Equal(Lines("0|") & Exported(),
                      Run("Addlayer,walls", "AddEntity,circle,255,0,0,0,1,2,3", "newDocument",
                          "getLayerNames", "writeAutoCad,Console,0,1,0"))
     End Sub
 
     <Fact>
     Public Sub AddedLayersAreListed()
-        Assert.Equal("0,walls,roof" & Environment.NewLine, Run("Addlayer,walls", "Addlayer,roof", "getLayerNames"))
+        Assert.Equal(Lines("0,walls,roof|"), Run("Addlayer,walls", "Addlayer,roof", "getLayerNames"))
     End Sub
 
     <Fact>
     Public Sub LayersAreWrittenToAFile()
         Dim file As String = Path.GetTempFileName()
         Run("Addlayer,walls", "writeAutoCadLayers," & file)
-        Assert.Equal("0|walls|  |Autocad Eof|".Replace("|", Environment.NewLine), IO.File.ReadAllText(file))
+        Assert.Equal(Lines("0|walls|  |Autocad Eof|"), IO.File.ReadAllText(file))
     End Sub
 
     <Fact>
@@ -88,7 +93,7 @@ Public Class ProgramTests
     <Fact>
     Public Sub PickedEntitiesAreCounted()
         pickfirst = "1,3"
-        Assert.Equal("2,0" & Environment.NewLine,
+        Assert.Equal(Lines("2,0|"),
                      Run("AddEntity,circle,255,0,0,0,1,2,3", "AddEntity,circle,255,0,0,0,4,5,6",
                          "AddEntity,line3d,1,2,3,0,0,0,0,1,1,1", "getFromCad1"))
     End Sub
@@ -96,7 +101,7 @@ Public Class ProgramTests
     <Fact>
     Public Sub ZoomWindowZoomAllAndUpdateReachAutoCad()
         Run("zoom2Points,1,2,3,4", "zoomAll", "update")
-        Assert.Equal("ZoomWindow 1,2,0 3,4,0|Update|ZoomAll|Update|".Replace("|", Environment.NewLine), errors.ToString())
+        Assert.Equal(Lines("ZoomWindow 1,2,0 3,4,0|Update|ZoomAll|Update|"), errors.ToString())
     End Sub
 
     <Fact>
@@ -132,7 +137,7 @@ Public Class ProgramTests
 
     <Fact>
     Public Sub UnknownCommandIsReportedAndTheRunGoesOn()
-        Assert.Equal("0" & Environment.NewLine, Run("bogus,1", "getLayerNames"))
-        Assert.Equal("unknown command: bogus" & Environment.NewLine, errors.ToString())
+        Assert.Equal(Lines("0|"), Run("bogus,1", "getLayerNames"))
+        Assert.Equal(Lines("unknown command: bogus|"), errors.ToString())
     End Sub
 End Class
