@@ -283,7 +283,7 @@ Public Class AutocadCom
         ' Same trailer as the layer export, so one reader can find the end of either file.
         file.WriteLine("  ")
         file.WriteLine("Autocad Eof")
-        file.Close()
+        If filename <> "Console" Then file.Close()
     End Sub
     Public Sub AddEntity(ByVal command As String)
         Dim tokens() As String

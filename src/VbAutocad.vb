@@ -232,7 +232,7 @@ End Function
         ' The trailer marks the end of the data, and the layer listing uses the same trailer.
         file.WriteLine("  ")
         file.WriteLine("Autocad Eof")
-        file.Close()
+        If filename <> "Console" Then file.Close()
     End Sub
 
     Public Sub AddEntity(ByVal command As String)

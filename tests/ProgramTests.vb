@@ -77,7 +77,8 @@ Public Class ProgramTests
     <Fact>
     Public Sub ExportToAFileKeepsOnlyTheListedLayers()
         Dim file As String = Path.GetTempFileName()
-        Assert.Equal(Exported(), Run("AddEntity,circle,255,0,0,0,1,2,3", "writeAutoCad,Console,0,1,walls"))
+        Assert.Equal(Exported() & Lines("0|"),
+                     Run("AddEntity,circle,255,0,0,0,1,2,3", "writeAutoCad,Console,0,1,walls", "getLayerNames"))
         Run("AddEntity,circle,255,0,0,0,1,2,3", "writeAutoCad," & file & ",0,1,walls::0")
         Assert.Equal(Exported("AcDbCircle|0|255|0|0|1|2|0|3"), IO.File.ReadAllText(file))
     End Sub
@@ -133,6 +134,17 @@ Public Class ProgramTests
         Assert.Equal({255, 0, 0}, {mesh.TrueColor.Red, mesh.TrueColor.Green, mesh.TrueColor.Blue})
         Run("AddEntity,3dmesh,255,0,0,0,0,0,0,1,0,0,1,1,0,0,1")
         Assert.Empty(Drawing())
+    End Sub
+
+    <Fact>
+    Public Sub OlderClassLeavesStandardOutputOpenAfterAnExport()
+        Dim output As New StringWriter()
+        Console.SetOut(output)
+        Dim cad As New VbAutocad()
+        Assert.True(cad.GetCadApp())
+        cad.writeAutoCad("Console", 0, 1, "")
+        Console.WriteLine("next")
+        Assert.Equal(Exported() & Lines("next|"), output.ToString())
     End Sub
 
     <Fact>
