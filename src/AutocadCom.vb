@@ -52,20 +52,20 @@ Public Class AutocadCom
         acadApp.Update()
     End Sub
     Public Sub zoom2Points(ByVal Command As String)
-        Dim mycmd() As String
-        Dim uplanX(2) As Double
-        Dim uplanY(2) As Double
+        Dim tokens() As String
+        Dim corner1(2) As Double
+        Dim corner2(2) As Double
 
-        mycmd = Command.Split(",")
+        tokens = Command.Split(",")
         ' Token 0 is ignored. Tokens 1-2 are one corner and tokens 3-4 the opposite corner, both
-        ' with z set to 0. Despite their names, uplanX and uplanY each hold a whole point.
-        uplanX(0) = mycmd(1)
-        uplanX(1) = mycmd(2)
-        uplanX(2) = 0
-        uplanY(0) = mycmd(3)
-        uplanY(1) = mycmd(4)
-        uplanY(2) = 0
-        acadApp.ZoomWindow(uplanX, uplanY)
+        ' with z set to 0.
+        corner1(0) = tokens(1)
+        corner1(1) = tokens(2)
+        corner1(2) = 0
+        corner2(0) = tokens(3)
+        corner2(1) = tokens(4)
+        corner2(2) = 0
+        acadApp.ZoomWindow(corner1, corner2)
         acadApp.Update()
     End Sub
     Public Function getLayerNames() As String
