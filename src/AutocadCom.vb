@@ -298,8 +298,6 @@ Public Class AutocadCom
         Dim b As Integer
         Dim n, m As Integer
         Dim center3d() As Double
-        Dim x As Double
-        Dim nV As Double
         Dim pline2dVertex() As Double
         Dim coord0() As Double
         Dim coord1() As Double
@@ -343,7 +341,6 @@ Public Class AutocadCom
         If etype = "3dmesh" Then 'mesh
             If nparams <> 18 Then GoTo 100
             ReDim center3d(11)
-            nV = Val(tokens(5))
             k = 5
             center3d(0) = Val(tokens(1 + k))
             center3d(1) = Val(tokens(2 + k))
@@ -363,7 +360,6 @@ Public Class AutocadCom
             newline.TrueColor = c
         End If
         If etype = "pline2d" Then 'pline2d
-            x = Val(tokens(5))
             ' Tokens from 6 on are flat x,y pairs. For example, "p,pline2d,255,0,0,0,0,0,10,0"
             ' gives 10 tokens, so 4 values and two vertices at (0,0) and (10,0).
             ReDim pline2dVertex(nparams - 6 - 1)
@@ -378,7 +374,6 @@ Public Class AutocadCom
         If etype = "line3d" Then 'line3d
             ReDim coord0(2)
             ReDim coord1(2)
-            radius = (Val(tokens(5)))
             ' Tokens 6-8 give the start point and tokens 9-11 give the end point.
             coord0(0) = Val(tokens(6))
             coord0(1) = Val(tokens(7))
@@ -391,10 +386,9 @@ Public Class AutocadCom
         End If
         If etype = "arc" Then 'arc
             ReDim coord0(2)
-            angx = Val(tokens(5))
             coord0(0) = Val(tokens(6))
             coord0(1) = Val(tokens(7))
-            coord0(2) = Val(0)
+            coord0(2) = 0
             radius = Val(tokens(8))
             'ang di inizio e fine in radianti!
             start_angle = Val(tokens(9)) * 3.1415926 / 180
@@ -405,10 +399,9 @@ Public Class AutocadCom
 
         If etype = "circle" Then 'circle
             ReDim coord0(2)
-            angx = Val(tokens(5))
             coord0(0) = Val(tokens(6))
             coord0(1) = Val(tokens(7))
-            coord0(2) = Val(0)
+            coord0(2) = 0
             radius = Val(tokens(8))
             newline = acadApp.ActiveDocument.ModelSpace.AddCircle(coord0, radius)
             newline.TrueColor = c
