@@ -289,7 +289,7 @@ Public Class AutocadCom
         Dim tokens() As String
         Dim i As Integer
         Dim k As Integer
-        Dim newline As Object
+        Dim newEntity As Object
         Dim nparams As Integer
         Dim etype As String
         Dim c As Object
@@ -297,7 +297,7 @@ Public Class AutocadCom
         Dim g As Integer
         Dim b As Integer
         Dim n, m As Integer
-        Dim center3d() As Double
+        Dim meshVertices() As Double
         Dim pline2dVertex() As Double
         Dim coord0() As Double
         Dim coord1() As Double
@@ -340,24 +340,24 @@ Public Class AutocadCom
 
         If etype = "3dmesh" Then 'mesh
             If nparams <> 18 Then GoTo 100
-            ReDim center3d(11)
+            ReDim meshVertices(11)
             k = 5
-            center3d(0) = Val(tokens(1 + k))
-            center3d(1) = Val(tokens(2 + k))
-            center3d(2) = Val(tokens(3 + k))
-            center3d(3) = Val(tokens(4 + k))
-            center3d(4) = Val(tokens(5 + k))
-            center3d(5) = Val(tokens(6 + k))
-            center3d(6) = Val(tokens(10 + k))
-            center3d(7) = Val(tokens(11 + k))
-            center3d(8) = Val(tokens(12 + k))
-            center3d(9) = Val(tokens(7 + k))
-            center3d(10) = Val(tokens(8 + k))
-            center3d(11) = Val(tokens(9 + k))
+            meshVertices(0) = Val(tokens(1 + k))
+            meshVertices(1) = Val(tokens(2 + k))
+            meshVertices(2) = Val(tokens(3 + k))
+            meshVertices(3) = Val(tokens(4 + k))
+            meshVertices(4) = Val(tokens(5 + k))
+            meshVertices(5) = Val(tokens(6 + k))
+            meshVertices(6) = Val(tokens(10 + k))
+            meshVertices(7) = Val(tokens(11 + k))
+            meshVertices(8) = Val(tokens(12 + k))
+            meshVertices(9) = Val(tokens(7 + k))
+            meshVertices(10) = Val(tokens(8 + k))
+            meshVertices(11) = Val(tokens(9 + k))
             m = 2
             n = 2
-            newline = acadApp.ActiveDocument.ModelSpace.Add3DMesh(m, n, center3d)
-            newline.TrueColor = c
+            newEntity = acadApp.ActiveDocument.ModelSpace.Add3DMesh(m, n, meshVertices)
+            newEntity.TrueColor = c
         End If
         If etype = "pline2d" Then 'pline2d
             ' Tokens from 6 on are flat x,y pairs. For example, "p,pline2d,255,0,0,0,0,0,10,0"
@@ -366,8 +366,8 @@ Public Class AutocadCom
             For i = 0 To nparams - 6 - 1
                 pline2dVertex(i) = Val(tokens(6 + i))
             Next
-            newline = acadApp.ActiveDocument.ModelSpace.AddLightWeightPolyline(pline2dVertex)
-            newline.TrueColor = c
+            newEntity = acadApp.ActiveDocument.ModelSpace.AddLightWeightPolyline(pline2dVertex)
+            newEntity.TrueColor = c
             GoTo 100
         End If
 
@@ -381,8 +381,8 @@ Public Class AutocadCom
             coord1(0) = Val(tokens(9))
             coord1(1) = Val(tokens(10))
             coord1(2) = Val(tokens(11))
-            newline = acadApp.ActiveDocument.ModelSpace.AddLine(coord0, coord1)
-            newline.TrueColor = c
+            newEntity = acadApp.ActiveDocument.ModelSpace.AddLine(coord0, coord1)
+            newEntity.TrueColor = c
         End If
         If etype = "arc" Then 'arc
             ReDim coord0(2)
@@ -393,8 +393,8 @@ Public Class AutocadCom
             'ang di inizio e fine in radianti!
             start_angle = Val(tokens(9)) * 3.1415926 / 180
             end_angle = Val(tokens(10)) * 3.1415926 / 180
-            newline = acadApp.ActiveDocument.ModelSpace.AddArc(coord0, radius, start_angle, end_angle)
-            newline.TrueColor = c
+            newEntity = acadApp.ActiveDocument.ModelSpace.AddArc(coord0, radius, start_angle, end_angle)
+            newEntity.TrueColor = c
         End If
 
         If etype = "circle" Then 'circle
@@ -403,8 +403,8 @@ Public Class AutocadCom
             coord0(1) = Val(tokens(7))
             coord0(2) = 0
             radius = Val(tokens(8))
-            newline = acadApp.ActiveDocument.ModelSpace.AddCircle(coord0, radius)
-            newline.TrueColor = c
+            newEntity = acadApp.ActiveDocument.ModelSpace.AddCircle(coord0, radius)
+            newEntity.TrueColor = c
         End If
 
         If etype = "text" Then 'text
@@ -420,11 +420,11 @@ Public Class AutocadCom
             coord(2) = 0
             h = Val(tokens(8))
             angx = Val(tokens(9)) * 3.1415926 / 180
-            newline = acadApp.ActiveDocument.ModelSpace.AddText(text, coord, h)
+            newEntity = acadApp.ActiveDocument.ModelSpace.AddText(text, coord, h)
             ' The rotation arrives in degrees and turns the text about its insertion point. For
             ' example, 90 becomes about 1.5708 radians.
-            newline.Rotate(coord, angx)
-            newline.TrueColor = c
+            newEntity.Rotate(coord, angx)
+            newEntity.TrueColor = c
         End If
 
 100:
@@ -432,7 +432,7 @@ Public Class AutocadCom
     End Sub
     Public Function getTrueColor(ByVal r As Integer, ByVal g As Integer, ByVal b As Integer) As Object
         Dim i As Short
-        Dim sTmp As String
+        Dim progId As String
         Dim c As Object
         'Trap any error that may occur.
         On Error Resume Next
@@ -441,8 +441,8 @@ Public Class AutocadCom
             ' Tries the ProgID suffixes 16 to 50 in order and keeps the first that creates a
             ' colour object, so the same code attaches to whichever AutoCAD release registered its
             ' AcCmColor class.
-            sTmp = "AutoCAD.AcCmColor." & CStr(i)
-            c = acadApp.GetInterfaceObject(sTmp)
+            progId = "AutoCAD.AcCmColor." & CStr(i)
+            c = acadApp.GetInterfaceObject(progId)
 
             ' If no error occurs, quit the loop.
             If Err.Number = 0 Then
